@@ -15,6 +15,7 @@ Public Class AudioMonitorSource
     LineIn
     RemoteTcp
     ExternalMixerSource
+    StationPlayout
   End Enum
 
   'CLASS ENUMERATIONS
