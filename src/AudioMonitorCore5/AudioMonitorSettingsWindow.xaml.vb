@@ -41,6 +41,8 @@ Friend Class AudioMonitorSettingsWindow
         'Tell GUI to select or deselect items in the controls 
         '(this is done this way because controls can be grits groups or sets or simple lists)
         If _Settings IsNot Nothing Then
+          LineInOption.IsChecked = (_Settings.Source.SourceType = AudioMonitorSource.SourceTypeEnum.LineIn)
+          RemoteTcpOption.IsChecked = (_Settings.Source.SourceType = AudioMonitorSource.SourceTypeEnum.RemoteTcp)
           Try
             ' A stored sender that cannot be read is ignored and leaves the box as it was.
             If _Settings.Notification.EmailSender.GetMailAddress IsNot Nothing Then SenderEmailAddressTextBox.Text = _Settings.Notification.EmailSender.GetMailAddress.ToString
@@ -131,6 +133,8 @@ Friend Class AudioMonitorSettingsWindow
     'VU bars
     If Me.Settings IsNot Nothing Then
       With Me.Settings 'to simplify the references and error checking
+        If LineInOption.IsChecked Then .Source.SourceType = AudioMonitorSource.SourceTypeEnum.LineIn
+        If RemoteTcpOption.IsChecked Then .Source.SourceType = AudioMonitorSource.SourceTypeEnum.RemoteTcp
         ' 'From' must be strictly below 'to', but warning may equal danger.
         If .MinimumDisplayLevel >= .MaximumDisplayLevel Then
           MessageBox.Show("Your VU bars display 'from' percentage must be less than the 'to' percentage!", GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Exclamation)
