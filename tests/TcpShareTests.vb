@@ -1,4 +1,6 @@
+Imports System.Net
 Imports System.Net.Sockets
+Imports System.Text
 Imports GaldeLio.AudioMonitorCore5
 Imports GaldeLio.Multimedia5
 Imports Xunit
@@ -59,6 +61,26 @@ Public Class TcpShareTests
                                   Return levels.Count > 1
                               End Function))
         remote.Shutdown()
+    End Sub
+
+    <Fact>
+    Public Sub RemoteMonitorTakesTheCaptionInAnyCaseAndDropsShortLevelMessages()
+        Dim server As New TcpListener(IPAddress.Loopback, 0)
+        server.Start()
+        Dim remote = RemoteMonitor(CType(server.LocalEndpoint, IPEndPoint).Port)
+        Dim levels As New List(Of LevelsStructure)
+        AddHandler remote.LevelsChanged, Sub(sender, e) levels.Add(e.Levels)
+
+        Assert.True(remote.Startup())
+        Using client = server.AcceptTcpClient
+            Dim bytes = Encoding.ASCII.GetBytes($"monitorname=Studio 2{vbCr}L=90{vbCr}L=x,100{vbCr}")
+            client.GetStream.Write(bytes, 0, bytes.Length)
+            Assert.True(WaitUntil(Function() levels.Count = 1))
+        End Using
+        Assert.Equal("Studio 2", remote.Settings.ConnectionCaption)
+        Assert.Equal(New LevelsStructure(0, 100), levels(0))
+        remote.Shutdown()
+        server.Stop()
     End Sub
 
     <Fact>
