@@ -420,8 +420,9 @@ Public Class AudioMonitorSettings
                         Try
                             ' The fields are read when the task runs, so a change made just before
                             ' is used. On .NET Framework this overload goes through the shell, so
-                            ' a document path also opens.
-                            Process.Start(_LaunchPath, _CommandLine)
+                            ' a document path also opens. The returned process, Nothing when the
+                            ' shell starts none, is disposed so that its handle is not held.
+                            Process.Start(_LaunchPath, _CommandLine)?.Dispose()
                         Catch ex As Exception
                             ReportError("launching '" & _LaunchPath & "' ('" & _CommandLine & "') ", ex, silentMode)
                         End Try
