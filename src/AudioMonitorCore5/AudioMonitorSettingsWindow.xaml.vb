@@ -3,7 +3,6 @@ Imports System.Net.Mail
 Imports System.Windows
 Imports System.Xml.Linq
 Imports GaldeLio.Common5
-Imports GaldeLio.Common5.GaldeLio.Common5
 Imports GaldeLio.Common5.Email
 
 Namespace AudioMonitorCore5
