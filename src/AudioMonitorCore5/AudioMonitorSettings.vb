@@ -510,10 +510,10 @@ Public Class AudioMonitorSettings
         ' initializers. For example, a file without silenceLengthStart gets 8 seconds.
         Dim defaultSettings As New AudioMonitorSettings
         Dim ns As XNamespace = XNamespace.Get("http://schemas.galdelio.com/audioMonitor/2016/audioMonitorSettings")
-        Dim m2elem As XElement
-        m2elem = x.Elements(XName.Get("display", "http://schemas.galdelio.com/audioMonitor/2016/audioMonitorSettings")).FirstOrDefault
-        If m2elem IsNot Nothing Then
-            Dim displayElement = m2elem.Elements(XName.Get("defaultCaption", "http://schemas.galdelio.com/audioMonitor/2016/audioMonitorSettings")).FirstOrDefault
+        Dim sectionElement As XElement
+        sectionElement = x.Elements(XName.Get("display", "http://schemas.galdelio.com/audioMonitor/2016/audioMonitorSettings")).FirstOrDefault
+        If sectionElement IsNot Nothing Then
+            Dim displayElement = sectionElement.Elements(XName.Get("defaultCaption", "http://schemas.galdelio.com/audioMonitor/2016/audioMonitorSettings")).FirstOrDefault
             If displayElement IsNot Nothing Then
                 ' Boolean.TryParse writes False when it fails, so a missing alwaysShow attribute
                 ' reads as False. This matches GetXml, which writes the attribute only when True.
@@ -522,10 +522,10 @@ Public Class AudioMonitorSettings
                 Me.AlwaysShowDefaultCaption = alwaysShow
                 Me.DefaultCaption = displayElement.Value
             End If
-            Me.MinimumDisplayLevel = ReadXmlValue(Of Double)(m2elem, ns + "minimumDisplayLevel", defaultSettings.MinimumDisplayLevel)
-            Me.MaximumDisplayLevel = ReadXmlValue(Of Double)(m2elem, ns + "maximumDisplayLevel", defaultSettings.MaximumDisplayLevel)
-            Me.WarningThreshold = ReadXmlValue(Of Double)(m2elem, ns + "warningThreshold", defaultSettings.WarningThreshold)
-            Me.DangerThreshold = ReadXmlValue(Of Double)(m2elem, ns + "dangerThreshold", defaultSettings.DangerThreshold)
+            Me.MinimumDisplayLevel = ReadXmlValue(Of Double)(sectionElement, ns + "minimumDisplayLevel", defaultSettings.MinimumDisplayLevel)
+            Me.MaximumDisplayLevel = ReadXmlValue(Of Double)(sectionElement, ns + "maximumDisplayLevel", defaultSettings.MaximumDisplayLevel)
+            Me.WarningThreshold = ReadXmlValue(Of Double)(sectionElement, ns + "warningThreshold", defaultSettings.WarningThreshold)
+            Me.DangerThreshold = ReadXmlValue(Of Double)(sectionElement, ns + "dangerThreshold", defaultSettings.DangerThreshold)
         End If
         'the connection button is set to the default caption - even if a connection caption is reported after this
         Me.ReportedConnectionCaption = Me.DefaultCaption
@@ -550,29 +550,29 @@ Public Class AudioMonitorSettings
 
         ' Unlike the event actions, notification values are not reset. When the element is absent,
         ' as GetXml(False) produces, the current e-mail settings are kept.
-        m2elem = x.Elements(XName.Get("notification", "http://schemas.galdelio.com/audioMonitor/2016/audioMonitorSettings")).FirstOrDefault
-        If m2elem IsNot Nothing Then
+        sectionElement = x.Elements(XName.Get("notification", "http://schemas.galdelio.com/audioMonitor/2016/audioMonitorSettings")).FirstOrDefault
+        If sectionElement IsNot Nothing Then
             With Me.Notification
-                .EmailEnabled = ReadXmlValue(Of Boolean)(m2elem, ns + "emailEnabled", defaultSettings.Notification.EmailEnabled)
-                Dim emailServerElement = m2elem.Elements(XName.Get("emailServer", "http://schemas.galdelio.com/audioMonitor/2016/audioMonitorSettings")).FirstOrDefault
+                .EmailEnabled = ReadXmlValue(Of Boolean)(sectionElement, ns + "emailEnabled", defaultSettings.Notification.EmailEnabled)
+                Dim emailServerElement = sectionElement.Elements(XName.Get("emailServer", "http://schemas.galdelio.com/audioMonitor/2016/audioMonitorSettings")).FirstOrDefault
                 If emailServerElement IsNot Nothing Then
                     ' The emailServer wrapper holds the element written by
                     ' EmailServerDetails.GetXml, so its first child is passed on.
                     .EmailServer.SetXml(emailServerElement.Elements.FirstOrDefault)
                 End If
-                Dim emailSenderElement = m2elem.Elements(XName.Get("emailSender", "http://schemas.galdelio.com/audioMonitor/2016/audioMonitorSettings")).FirstOrDefault
+                Dim emailSenderElement = sectionElement.Elements(XName.Get("emailSender", "http://schemas.galdelio.com/audioMonitor/2016/audioMonitorSettings")).FirstOrDefault
                 If emailSenderElement IsNot Nothing Then
                     ' The emailSender wrapper holds the element written by EmailAddress.GetXml, so
                     ' its first child is passed on.
                     .EmailSender.SetXml(emailSenderElement.Elements.FirstOrDefault)
                 End If
-                Dim emailRecipientListElement = m2elem.Elements(XName.Get("emailRecipients", "http://schemas.galdelio.com/audioMonitor/2016/audioMonitorSettings")).FirstOrDefault
+                Dim emailRecipientListElement = sectionElement.Elements(XName.Get("emailRecipients", "http://schemas.galdelio.com/audioMonitor/2016/audioMonitorSettings")).FirstOrDefault
                 If emailRecipientListElement IsNot Nothing Then
                     ' The emailRecipients wrapper holds the element written by
                     ' EmailAddresses.GetXml, so its first child is passed on.
                     .EmailRecipients.SetXml(emailRecipientListElement.Elements.FirstOrDefault)
                 End If
-                .MyriadLoggingUrl = ReadXmlValue(m2elem, ns + "myriadLoggingUrl", defaultSettings.Notification.MyriadLoggingUrl)
+                .MyriadLoggingUrl = ReadXmlValue(sectionElement, ns + "myriadLoggingUrl", defaultSettings.Notification.MyriadLoggingUrl)
             End With
         End If
 
