@@ -94,9 +94,8 @@ Public Class AudioMonitorRemoteTCP
             Return False
         End If
 
-        Dim newConnection = _Connection
         ' The carriage return matches the terminator that the name parsing reads up to.
-        newConnection.MessageTerminator = vbCr
+        _Connection.MessageTerminator = vbCr
 
         ' launch our Async Connection Task
         Dim hostAddress = Settings.Source.RemoteTcpAddress
@@ -105,7 +104,7 @@ Public Class AudioMonitorRemoteTCP
         Try
             ' Not awaited, so True only means the start call returned without throwing. Errors
             ' raised later do not reach this Catch.
-            newConnection.StartConnectionAsync(hostAddress, hostPort, False)
+            _Connection.StartConnectionAsync(hostAddress, hostPort, False)
             Return True
         Catch ex As Exception
             Return False
