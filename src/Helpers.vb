@@ -10,7 +10,7 @@ Public Class Helpers
   Public Shared Sub ExecuteOpenUrl(url As String)
     If Not String.IsNullOrWhiteSpace(url) Then
       Try
-        System.Diagnostics.Process.Start(url)
+        System.Diagnostics.Process.Start(url)?.Dispose()
       Catch ex As Exception
         ' File or URL does not exist.
       End Try
